@@ -72,6 +72,7 @@ Public Class GE_TDF_Svc_Trnsp
         'GE_TDF_Svc_Trnsp
         '
         Me.ServiceName = "GE_TDF_Svc_Trnsp"
+        Me.CanPauseAndContinue = True
 
     End Sub
 
@@ -323,8 +324,8 @@ Public Class GE_TDF_Svc_Trnsp
 
         Msg_Log("Armando nombre archivo Zip", System.Diagnostics.EventLogEntryType.Information)
         ' The name is the BD setting, "_Env_", then the time, for example BD "X" gives
-        ' "X_Env_yyyyMMdd_hhmmss.zip" with those fields filled in.
-        NomArchZip = String.Format("{0}_Env_{1:yyyyMMdd_hhmmss}.zip", _BD, Now())
+        ' "X_Env_yyyyMMdd_HHmmss.zip" with those fields filled in.
+        NomArchZip = String.Format("{0}_Env_{1:yyyyMMdd_HHmmss}.zip", _BD, Now())
         NomArchZipC = Path.Combine(FldrTmp, NomArchZip)
         'Comprimimos archivos en destino
         Msg_Log(String.Format("Preparando archivos de {0}", FldrTmp), EventLogEntryType.Information)
