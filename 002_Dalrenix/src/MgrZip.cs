@@ -58,7 +58,7 @@ namespace Dalrenix
 			ZipInputStream ZipStream = new ZipInputStream(File.OpenRead(ArchZip));
 
 			Progress = 0;
-			Length = ZipStream.Length;
+			Length = new FileInfo(ArchZip).Length;
 
 			byte[] buffer;
 			FileStream fs = null;
@@ -237,9 +237,9 @@ namespace Dalrenix
 					// With IncluirPath only the immediate parent folder is kept, so "C:\a\b\x.txt"
 					// is stored as "b/x.txt"; two files with the same parent name and file name
 					// give duplicate entries.
-					if (NomDir.LastIndexOf("\\") != -1)
+					if (NomDir.LastIndexOf(Path.DirectorySeparatorChar) != -1)
 					{
-						NomDir = NomDir.Substring(NomDir.LastIndexOf("\\") + 1);
+						NomDir = NomDir.Substring(NomDir.LastIndexOf(Path.DirectorySeparatorChar) + 1);
 						NomArchSn = NomDir + "/" + NomArchSn;
 					}
 				}
@@ -308,9 +308,9 @@ namespace Dalrenix
 				NomDir = My.MyProject.Computer.FileSystem.GetParentPath(NomArch);
 				if (IncluirPath)
 				{
-					if (NomDir.LastIndexOf("\\") != -1)
+					if (NomDir.LastIndexOf(Path.DirectorySeparatorChar) != -1)
 					{
-						NomDir = NomDir.Substring(NomDir.LastIndexOf("\\") + 1);
+						NomDir = NomDir.Substring(NomDir.LastIndexOf(Path.DirectorySeparatorChar) + 1);
 						NomArchSn = NomDir + "/" + NomArchSn;
 					}
 				}
