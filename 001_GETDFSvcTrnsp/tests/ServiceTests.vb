@@ -110,8 +110,8 @@ Public Class ServiceTests
         End While
     End Sub
 
-    Private Function Files(ByVal fldr As String, Optional ByVal pattern As String = "*") As String()
-        Return Directory.GetFiles(Path.Combine(_Bas, fldr), pattern).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
+    Private Function Files(ByVal fldr As String) As String()
+        Return Directory.GetFiles(Path.Combine(_Bas, fldr)).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
     End Function
 
     Private Function Received() As String()
