@@ -39,6 +39,7 @@ Public Class GE_TDF_Svc_Trnsp
 
     Private _SrvWeb As String
     Private _SkpArchCmb As Boolean = False
+    Private ReadOnly _LckArchCmb As New Object
 
     'UserService reemplaza a Dispose para limpiar la lista de componentes.
     <System.Diagnostics.DebuggerNonUserCode()> _
@@ -81,6 +82,8 @@ Public Class GE_TDF_Svc_Trnsp
         Cfg_Crg(_ArchCfg)
         ' {1} puts a line break before the base folder.
         Msg_Log(String.Format("TDF Servicio Iniciado. {1}Parámetros: {0}", _FldrBas, vbCrLf), EventLogEntryType.Information)
+        ' The batch below holds the flag, as one started by the watcher does.
+        _SkpArchCmb = True
         _FSW.EnableRaisingEvents = True
         ' Sends files that arrived while the service was stopped.
         Env_Pro()
@@ -103,8 +106,17 @@ Public Class GE_TDF_Svc_Trnsp
         Cfg_Crg(_ArchCfg)
         _FSW.EnableRaisingEvents = True
         Msg_Log("TDF Servicio Continuando", EventLogEntryType.Information)
-        ' Sends files that arrived during the pause.
-        Env_Pro()
+        ' Sends files that arrived during the pause, unless a batch still holds the flag.
+        SyncLock _LckArchCmb
+            If _SkpArchCmb Then Exit Sub
+            _SkpArchCmb = True
+        End SyncLock
+        Try
+            Env_Pro()
+        Catch
+            _SkpArchCmb = False
+            Throw
+        End Try
     End Sub
 
 
@@ -145,13 +157,16 @@ Public Class GE_TDF_Svc_Trnsp
     End Sub
 
     Private Sub FW_ArchCmb(ByVal source As Object, ByVal e As FileSystemEventArgs)
-        ' Only one batch runs at a time. The flag stays set until the upload completes,
-        ' Env_Pro throws, or a non-send event arrives, so events raised meanwhile are dropped.
-        If _SkpArchCmb Then
-            Exit Sub
-        Else
-            _SkpArchCmb = True
-        End If
+        ' Only one batch runs at a time. The flag stays set until the upload completes, Env_Pro
+        ' finds nothing to send or throws, or the event is not a send, so events raised meanwhile
+        ' are dropped.
+        SyncLock _LckArchCmb
+            If _SkpArchCmb Then
+                Exit Sub
+            Else
+                _SkpArchCmb = True
+            End If
+        End SyncLock
 
         'Apagamos el monitoreo de archivos
         _FSW.EnableRaisingEvents = False
@@ -317,9 +332,9 @@ Public Class GE_TDF_Svc_Trnsp
         _LArch = New List(Of String)
         Msg_Log(String.Format("Moviendo archivos a {0}", FldrTmp), EventLogEntryType.Information)
         ' Everything is moved out of Salida first, so files written during compression wait
-        ' for the next batch.
+        ' for the next batch. A name still in ZTmp from a failed upload waits until that file is sent.
         For Each Arch In My.Computer.FileSystem.GetFiles(FldrIn, FileIO.SearchOption.SearchTopLevelOnly, _FLT)
-            Arch_Mov(Arch, FldrTmp)
+            If Not File.Exists(Path.Combine(FldrTmp, Path.GetFileName(Arch))) Then Arch_Mov(Arch, FldrTmp)
         Next
 
         Msg_Log("Armando nombre archivo Zip", System.Diagnostics.EventLogEntryType.Information)
@@ -337,6 +352,9 @@ Public Class GE_TDF_Svc_Trnsp
 
         If I = 0 Then
             Msg_Log("Nada que enviar", EventLogEntryType.Information)
+            ' No upload starts, so WebClt_UploadFileCompleted will not turn monitoring back on.
+            _SkpArchCmb = False
+            _FSW.EnableRaisingEvents = True
         Else
             Msg_Log(String.Format("Comprimiendo archivos en {0}...", FldrTmp), EventLogEntryType.Information)
             DatFile.Archs_Zip(_LArch.ToArray, NomArchZipC, False)

@@ -57,8 +57,11 @@ Public Class ServiceTests
         WaitFor(Function() LogText().Contains("TDF Servicio Iniciado"))
     End Sub
 
-    ''' <summary>Saves each file posted to Handler.ashx under its own name in _Recv.</summary>
-    Private Sub StartListener()
+    ''' <summary>
+    ''' Saves each file posted to Handler.ashx under its own name in _Recv, and answers after
+    ''' delayMs.
+    ''' </summary>
+    Private Sub StartListener(Optional ByVal delayMs As Integer = 0)
         _Listener = New HttpListener()
         _Listener.Prefixes.Add(String.Format("http://127.0.0.1:{0}/", _Port))
         _Listener.Start()
@@ -82,6 +85,7 @@ Public Class ServiceTests
                         If ctx.Request.Url.AbsolutePath = "/Handler.ashx" Then
                             File.WriteAllBytes(Path.Combine(_Recv, Path.GetFileName(name)), data)
                         End If
+                        Thread.Sleep(delayMs)
                         ctx.Response.Close()
                     End While
                 Catch ex As HttpListenerException
@@ -115,13 +119,17 @@ Public Class ServiceTests
     End Function
 
     Private Function Received() As String()
-        Return Directory.GetFiles(_Recv)
+        Return Directory.GetFiles(_Recv).OrderBy(Function(f) f).ToArray()
     End Function
 
     Private Shared Function Entries(ByVal zip As String) As String()
         Using zf As New ZipFile(zip)
             Return zf.Cast(Of ZipEntry)().Select(Function(e) e.Name).OrderBy(Function(n) n).ToArray()
         End Using
+    End Function
+
+    Private Function Count(ByVal msg As String) As Integer
+        Return LogText().Split({msg}, StringSplitOptions.None).Length - 1
     End Function
 
     Private Sub Write(ByVal ParamArray names() As String)
@@ -133,11 +141,20 @@ Public Class ServiceTests
     <Fact>
     Public Sub Start_sends_the_files_waiting_in_Salida_and_stop_is_logged()
         Write("pre.txt")
-        StartListener()
+        StartListener(15000)
         StartService()
 
-        WaitFor(Function() Received().Length = 1 AndAlso Files("BAK").Length = 1)
+        ' q.txt arrives later than the 5 s wait but while the start's upload still runs, so it
+        ' waits for the next batch.
+        WaitFor(Function() LogText().Contains("Intentado enviar"))
+        Thread.Sleep(6000)
+        Write("q.txt")
+        WaitFor(Function() LogText().Contains("Fin Envio"))
+        Write("r.txt")
+        WaitFor(Function() Files("BAK").Length = 2)
         Assert.Equal({"pre.txt"}, Entries(Received()(0)))
+        Assert.Equal({"q.txt", "r.txt"}, Entries(Received()(1)))
+        Assert.Empty(Files("ZTmp"))
         Signal("TERM")
         WaitFor(Function() LogText().Contains("TDF Servicio Detenido"))
     End Sub
@@ -158,6 +175,14 @@ Public Class ServiceTests
         Assert.InRange(sent, DateTime.UtcNow.AddHours(_Offset).AddMinutes(-2), DateTime.UtcNow.AddHours(_Offset))
         Assert.Empty(Files("ZTmp"))
         Assert.Equal({"c.dat"}, Files("Salida"))
+
+        ' A .txt removed during the 5 s wait leaves nothing to send; monitoring goes on.
+        Write("t.txt")
+        WaitFor(Function() Count("Apagando monitoreo") = 2)
+        File.Delete(Path.Combine(_Bas, "Salida", "t.txt"))
+        WaitFor(Function() Count("Nada que enviar") = 2)
+        Write("d.txt")
+        WaitFor(Function() Files("BAK").Length = 2)
     End Sub
 
     <Fact>
@@ -172,9 +197,14 @@ Public Class ServiceTests
         Assert.Empty(Files("BAK"))
 
         StartListener()
-        Write("g.txt")
+        ' The new f.txt waits in Salida until the f.txt left in ZTmp is sent.
+        Write("f.txt", "g.txt")
         WaitFor(Function() Files("BAK").Length = 1)
         Assert.Equal({"f.txt", "g.txt"}, Entries(Received().Single()))
+        Assert.Equal({"f.txt"}, Files("Salida"))
+        Write("h.txt")
+        WaitFor(Function() Files("BAK").Length = 2)
+        Assert.Equal({"f.txt", "h.txt"}, Entries(Received()(1)))
         Assert.Empty(Files("ZTmp"))
     End Sub
 
