@@ -63,84 +63,90 @@ namespace Dalrenix
 			byte[] buffer;
 			FileStream fs = null;
 
-			if (ProgressIni != null)
+			try
 			{
-				int Min = 0;
-				// The archive's byte length is reported as the maximum, while ProgressInfo below
-				// sends an entry count, so the bar's scale and its values use different units. The
-				// checked cast throws OverflowException for archives over int.MaxValue bytes.
-				int Max = checked((int)Length);
-				ProgressIni(ref Min, ref Max);
-			}
-			ProgressInfo?.Invoke(Progress);
-			while (true)
-			{
-				e = ZipStream.GetNextEntry();
-				if (e == null) break;
-				Name = My.MyProject.Computer.FileSystem.GetName(e.Name);
-				// Names are compared exactly and case-sensitively against the full entry path,
-				// including any folder part, but the file is written under its bare name only.
-				// Only the first match is extracted.
-				if (Operators.CompareString(e.Name, ArchenZip, false) == 0 &&
-					!e.IsDirectory)
+				if (ProgressIni != null)
 				{
-					NomArchUnZip = My.MyProject.Computer.FileSystem.CombinePath(PthDst, Name);
-					if (File.Exists(NomArchUnZip))
+					int Min = 0;
+					// The archive's byte length is reported as the maximum, while ProgressInfo below
+					// sends an entry count, so the bar's scale and its values use different units. The
+					// checked cast throws OverflowException for archives over int.MaxValue bytes.
+					int Max = checked((int)Length);
+					ProgressIni(ref Min, ref Max);
+				}
+				ProgressInfo?.Invoke(Progress);
+				while (true)
+				{
+					e = ZipStream.GetNextEntry();
+					if (e == null) break;
+					Name = My.MyProject.Computer.FileSystem.GetName(e.Name);
+					// Names are compared exactly and case-sensitively against the full entry path,
+					// including any folder part, but the file is written under its bare name only.
+					// Only the first match is extracted.
+					if (Operators.CompareString(e.Name, ArchenZip, false) == 0 &&
+						!e.IsDirectory)
 					{
-						// If the existing file cannot be deleted, the error is kept in Err and the
-						// loop still ends at the break below without writing anything.
-						try
+						NomArchUnZip = My.MyProject.Computer.FileSystem.CombinePath(PthDst, Name);
+						if (File.Exists(NomArchUnZip))
 						{
-							File.Delete(NomArchUnZip);
+							// If the existing file cannot be deleted, the error is kept in Err and the
+							// loop still ends at the break below without writing anything.
+							try
+							{
+								File.Delete(NomArchUnZip);
+								bol = true;
+							}
+							catch (Exception Err2)
+							{
+								Err = Err2;
+								bol = false;
+							}
+						}
+						else
+						{
 							bol = true;
 						}
-						catch (Exception Err2)
+						if (bol)
 						{
-							Err = Err2;
-							bol = false;
+							fs = null;
+							// The read size stays at the last count returned, so after a short read
+							// later reads ask for fewer bytes; the loop ends only when a read returns
+							// zero.
+							i = 2048;
+							try
+							{
+								fs = File.Create(NomArchUnZip);
+							}
+							catch (Exception Err2)
+							{
+								Err = Err2;
+								break;
+							}
+							buffer = new byte[2049];
+							while (true)
+							{
+								i = ZipStream.Read(buffer, 0, i);
+								if (i > 0) fs.Write(buffer, 0, i); else break;
+							}
+							fs.Close();
+							fs.Dispose();
 						}
+						break;
 					}
 					else
 					{
-						bol = true;
+						ProgressInfo?.Invoke(Progress);
+						// Progress is a byte and wraps to 0 after 255 skipped entries.
+						Progress++;
 					}
-					if (bol)
-					{
-						fs = null;
-						// The read size stays at the last count returned, so after a short read
-						// later reads ask for fewer bytes; the loop ends only when a read returns
-						// zero.
-						i = 2048;
-						try
-						{
-							fs = File.Create(NomArchUnZip);
-						}
-						catch (Exception Err2)
-						{
-							Err = Err2;
-							break;
-						}
-						buffer = new byte[2049];
-						while (true)
-						{
-							i = ZipStream.Read(buffer, 0, i);
-							if (i > 0) fs.Write(buffer, 0, i); else break;
-						}
-						fs.Close();
-						fs.Dispose();
-					}
-					break;
-				}
-				else
-				{
-					ProgressInfo?.Invoke(Progress);
-					// Progress is a byte and wraps to 0 after 255 skipped entries.
-					Progress++;
 				}
 			}
-
-			ZipStream.Close();
-			ZipStream.Dispose();
+			finally
+			{
+				fs?.Dispose();
+				ZipStream.Close();
+				ZipStream.Dispose();
+			}
 
 			ProgressFin?.Invoke();
 		}
@@ -167,38 +173,44 @@ namespace Dalrenix
 			int bytesRead;
 
 			sMB = new FileStream(NomArchToZip, FileMode.Open, FileAccess.Read);
-			ZipFile = File.Create(NomArchZipd);
-
-			objZipFile = new ZipOutputStream(ZipFile);
-			// The entry is always named "ZippedFile", whatever the source file's name. The level
-			// set after PutNextEntry applies from this entry on.
-			ObjZipEntry = new ZipEntry("ZippedFile");
-			objZipFile.PutNextEntry(ObjZipEntry);
-			objZipFile.SetLevel(nCompressionLevel);
-
-			// One extra byte beyond nBlockSize; every read asks for the full buffer length.
-			data = new byte[nBlockSize + 1];
-			bytesProcessed = sMB.Read(data, 0, data.Length);
-			objZipFile.Write(data, 0, bytesProcessed);
 			try
 			{
-				// Ends once the bytes read reach the length seen at each check; a file that is
-				// still growing is read until it stops growing.
-				while (bytesProcessed < sMB.Length)
-				{
-					bytesRead = sMB.Read(data, 0, data.Length);
-					objZipFile.Write(data, 0, bytesRead);
-					bytesProcessed = bytesProcessed + bytesRead;
-				}
-			}
-			catch (Exception err)
-			{
-				throw err;
-			}
+				ZipFile = File.Create(NomArchZipd);
 
-			objZipFile.Finish();
-			objZipFile.Close();
-			sMB.Close();
+				objZipFile = new ZipOutputStream(ZipFile);
+				// The entry is always named "ZippedFile", whatever the source file's name. The level
+				// set after PutNextEntry applies from this entry on.
+				ObjZipEntry = new ZipEntry("ZippedFile");
+				objZipFile.PutNextEntry(ObjZipEntry);
+				objZipFile.SetLevel(nCompressionLevel);
+
+				// One extra byte beyond nBlockSize; every read asks for the full buffer length.
+				data = new byte[nBlockSize + 1];
+				bytesProcessed = sMB.Read(data, 0, data.Length);
+				objZipFile.Write(data, 0, bytesProcessed);
+				try
+				{
+					// Ends once the bytes read reach the length seen at each check; a file that is
+					// still growing is read until it stops growing.
+					while (bytesProcessed < sMB.Length)
+					{
+						bytesRead = sMB.Read(data, 0, data.Length);
+						objZipFile.Write(data, 0, bytesRead);
+						bytesProcessed = bytesProcessed + bytesRead;
+					}
+				}
+				catch (Exception err)
+				{
+					throw err;
+				}
+
+				objZipFile.Finish();
+				objZipFile.Close();
+			}
+			finally
+			{
+				sMB.Close();
+			}
 		}
 		/// <summary>
 		/// Compración zip de archivos.
@@ -211,57 +223,64 @@ namespace Dalrenix
 		public void Archs_Zip(string[] NomArchs, string NomArchZip, bool IncluirPath = true)
 		{
 			Crc32 Crc32 = new Crc32();
+			FileStream objfsNewFile = null;
 			ZipOutputStream objZipOutputStream = new ZipOutputStream(File.Create(NomArchZip));
-			objZipOutputStream.SetLevel(7);
-			byte Progress = 0;
-			// Last index, not count: with 5 files it is 4 and progress runs 0, 25, 50, 75, 100. An
-			// empty array wraps to 255 and nothing is reported; more than 256 files also wraps.
-			byte numFilesToCompress = (byte)(NomArchs.Length - 1);
-
-			string NomArchSn;
-			string NomDir;
-			byte[] lstData;
-			ZipEntry objZipEntry;
-			FileStream objfsNewFile;
-			foreach (string NomArch in NomArchs)
+			try
 			{
-				objfsNewFile = File.OpenRead(NomArch);
-				// The whole file is held in memory, so a file over the largest array size fails
-				// here, and a single Read call may return fewer bytes than requested.
-				lstData = new byte[objfsNewFile.Length];
-				objfsNewFile.Read(lstData, 0, lstData.Length);
-				NomArchSn = My.MyProject.Computer.FileSystem.GetName(NomArch);
-				NomDir = My.MyProject.Computer.FileSystem.GetParentPath(NomArch);
-				if (IncluirPath)
+				objZipOutputStream.SetLevel(7);
+				byte Progress = 0;
+				// Last index, not count: with 5 files it is 4 and progress runs 0, 25, 50, 75, 100. An
+				// empty array wraps to 255 and nothing is reported; more than 256 files also wraps.
+				byte numFilesToCompress = (byte)(NomArchs.Length - 1);
+
+				string NomArchSn;
+				string NomDir;
+				byte[] lstData;
+				ZipEntry objZipEntry;
+				foreach (string NomArch in NomArchs)
 				{
-					// With IncluirPath only the immediate parent folder is kept, so "C:\a\b\x.txt"
-					// is stored as "b/x.txt"; two files with the same parent name and file name
-					// give duplicate entries.
-					if (NomDir.LastIndexOf(Path.DirectorySeparatorChar) != -1)
+					objfsNewFile = File.OpenRead(NomArch);
+					// The whole file is held in memory, so a file over the largest array size fails
+					// here, and a single Read call may return fewer bytes than requested.
+					lstData = new byte[objfsNewFile.Length];
+					objfsNewFile.Read(lstData, 0, lstData.Length);
+					NomArchSn = My.MyProject.Computer.FileSystem.GetName(NomArch);
+					NomDir = My.MyProject.Computer.FileSystem.GetParentPath(NomArch);
+					if (IncluirPath)
 					{
-						NomDir = NomDir.Substring(NomDir.LastIndexOf(Path.DirectorySeparatorChar) + 1);
-						NomArchSn = NomDir + "/" + NomArchSn;
+						// With IncluirPath only the immediate parent folder is kept, so "C:\a\b\x.txt"
+						// is stored as "b/x.txt"; two files with the same parent name and file name
+						// give duplicate entries.
+						if (NomDir.LastIndexOf(Path.DirectorySeparatorChar) != -1)
+						{
+							NomDir = NomDir.Substring(NomDir.LastIndexOf(Path.DirectorySeparatorChar) + 1);
+							NomArchSn = NomDir + "/" + NomArchSn;
+						}
 					}
+					NomArchSn = ZipEntry.CleanName(NomArchSn);
+					objZipEntry = new ZipEntry(NomArchSn);
+					objZipEntry.DateTime = DateTime.Now;
+					objZipEntry.Size = objfsNewFile.Length;
+					objfsNewFile.Close();
+
+					Crc32.Reset();
+					// Size and CRC are set before PutNextEntry so the entry header already holds them.
+					Crc32.Update(lstData);
+					objZipEntry.Crc = Crc32.Value;
+
+					objZipOutputStream.PutNextEntry(objZipEntry);
+					objZipOutputStream.Write(lstData, 0, lstData.Length);
+					ProgressInfo?.Invoke(numFilesToCompress == 0 ? (byte)100 : (byte)Math.Round((Progress * 100) / (double)numFilesToCompress));
+					Progress++;
 				}
-				NomArchSn = ZipEntry.CleanName(NomArchSn);
-				objZipEntry = new ZipEntry(NomArchSn);
-				objZipEntry.DateTime = DateTime.Now;
-				objZipEntry.Size = objfsNewFile.Length;
-				objfsNewFile.Close();
 
-				Crc32.Reset();
-				// Size and CRC are set before PutNextEntry so the entry header already holds them.
-				Crc32.Update(lstData);
-				objZipEntry.Crc = Crc32.Value;
-
-				objZipOutputStream.PutNextEntry(objZipEntry);
-				objZipOutputStream.Write(lstData, 0, lstData.Length);
-				ProgressInfo?.Invoke(numFilesToCompress == 0 ? (byte)100 : (byte)Math.Round((Progress * 100) / (double)numFilesToCompress));
-				Progress++;
+				objZipOutputStream.Finish();
 			}
-
-			objZipOutputStream.Finish();
-			objZipOutputStream.Close();
+			finally
+			{
+				objfsNewFile?.Close();
+				objZipOutputStream.Close();
+			}
 
 			ProgressFin?.Invoke();
 		}
@@ -282,53 +301,60 @@ namespace Dalrenix
 		/// </param>
 		public void Archs_Zip(string[] NomArchs, string NomArchZip, int Nvl, bool IncluirPath = true, string Psw = null)
 		{
+			FileStream objfsNewFile = null;
 			ZipOutputStream ZipStream = new ZipOutputStream(File.Create(NomArchZip));
-			ZipStream.SetLevel(Nvl);
-			// A null or empty password writes the archive without encryption.
-			if (!string.IsNullOrEmpty(Psw))
+			try
 			{
-				ZipStream.Password = Psw;
-			}
-
-			byte Progress = 0;
-			byte numFilesToCompress = (byte)(NomArchs.Length - 1);
-
-			string NomArchSn;
-			string NomDir;
-			byte[] lstData;
-			ZipEntry objZipEntry;
-			FileStream objfsNewFile;
-			foreach (string NomArch in NomArchs)
-			{
-				objfsNewFile = File.OpenRead(NomArch);
-				lstData = new byte[objfsNewFile.Length];
-				objfsNewFile.Read(lstData, 0, lstData.Length);
-
-				NomArchSn = My.MyProject.Computer.FileSystem.GetName(NomArch);
-				NomDir = My.MyProject.Computer.FileSystem.GetParentPath(NomArch);
-				if (IncluirPath)
+				ZipStream.SetLevel(Nvl);
+				// A null or empty password writes the archive without encryption.
+				if (!string.IsNullOrEmpty(Psw))
 				{
-					if (NomDir.LastIndexOf(Path.DirectorySeparatorChar) != -1)
-					{
-						NomDir = NomDir.Substring(NomDir.LastIndexOf(Path.DirectorySeparatorChar) + 1);
-						NomArchSn = NomDir + "/" + NomArchSn;
-					}
+					ZipStream.Password = Psw;
 				}
 
-				NomArchSn = ZipEntry.CleanName(NomArchSn);
-				objZipEntry = new ZipEntry(NomArchSn);
-				objZipEntry.DateTime = DateTime.Now;
-				objZipEntry.Size = objfsNewFile.Length;
-				objfsNewFile.Close();
+				byte Progress = 0;
+				byte numFilesToCompress = (byte)(NomArchs.Length - 1);
 
-				ZipStream.PutNextEntry(objZipEntry);
-				ZipStream.Write(lstData, 0, lstData.Length);
-				ProgressInfo?.Invoke(numFilesToCompress == 0 ? (byte)100 : (byte)Math.Round((Progress * 100) / (double)numFilesToCompress));
-				Progress++;
+				string NomArchSn;
+				string NomDir;
+				byte[] lstData;
+				ZipEntry objZipEntry;
+				foreach (string NomArch in NomArchs)
+				{
+					objfsNewFile = File.OpenRead(NomArch);
+					lstData = new byte[objfsNewFile.Length];
+					objfsNewFile.Read(lstData, 0, lstData.Length);
+
+					NomArchSn = My.MyProject.Computer.FileSystem.GetName(NomArch);
+					NomDir = My.MyProject.Computer.FileSystem.GetParentPath(NomArch);
+					if (IncluirPath)
+					{
+						if (NomDir.LastIndexOf(Path.DirectorySeparatorChar) != -1)
+						{
+							NomDir = NomDir.Substring(NomDir.LastIndexOf(Path.DirectorySeparatorChar) + 1);
+							NomArchSn = NomDir + "/" + NomArchSn;
+						}
+					}
+
+					NomArchSn = ZipEntry.CleanName(NomArchSn);
+					objZipEntry = new ZipEntry(NomArchSn);
+					objZipEntry.DateTime = DateTime.Now;
+					objZipEntry.Size = objfsNewFile.Length;
+					objfsNewFile.Close();
+
+					ZipStream.PutNextEntry(objZipEntry);
+					ZipStream.Write(lstData, 0, lstData.Length);
+					ProgressInfo?.Invoke(numFilesToCompress == 0 ? (byte)100 : (byte)Math.Round((Progress * 100) / (double)numFilesToCompress));
+					Progress++;
+				}
+
+				ZipStream.Finish();
 			}
-
-			ZipStream.Finish();
-			ZipStream.Close();
+			finally
+			{
+				objfsNewFile?.Close();
+				ZipStream.Close();
+			}
 
 			ProgressFin?.Invoke();
 		}
@@ -348,18 +374,24 @@ namespace Dalrenix
 			List<string> lst = new List<string>();
 
 			ZipInputStream inputStream = new ZipInputStream(File.OpenRead(ArchivoZip));
-			while (true)
+			try
 			{
-				entry = inputStream.GetNextEntry();
-				if (entry == null) break;
-				nom = My.MyProject.Computer.FileSystem.GetName(entry.Name);
-				if (!entry.IsDirectory) lst.Add(nom);
-				// Every entry, including directories, advances the count, and the byte cast wraps
-				// after 255.
-				ProgressInfo?.Invoke((byte)Progress);
-				Progress++;
+				while (true)
+				{
+					entry = inputStream.GetNextEntry();
+					if (entry == null) break;
+					nom = My.MyProject.Computer.FileSystem.GetName(entry.Name);
+					if (!entry.IsDirectory) lst.Add(nom);
+					// Every entry, including directories, advances the count, and the byte cast wraps
+					// after 255.
+					ProgressInfo?.Invoke((byte)Progress);
+					Progress++;
+				}
 			}
-			inputStream.Close();
+			finally
+			{
+				inputStream.Close();
+			}
 
 			return lst;
 		}
