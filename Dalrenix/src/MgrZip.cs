@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using Microsoft.VisualBasic.CompilerServices;
 using ICSharpCode.SharpZipLib.Zip;
 using ICSharpCode.SharpZipLib.Checksum;
 using ICSharpCode.SharpZipLib.Core;
@@ -83,8 +82,7 @@ namespace Dalrenix
 					// Names are compared exactly and case-sensitively against the full entry path,
 					// including any folder part, but the file is written under its bare name only.
 					// Only the first match is extracted.
-					if (Operators.CompareString(e.Name, ArchenZip, false) == 0 &&
-						!e.IsDirectory)
+					if (e.Name == ArchenZip && !e.IsDirectory)
 					{
 						NomArchUnZip = My.MyProject.Computer.FileSystem.CombinePath(PthDst, Name);
 						if (File.Exists(NomArchUnZip))
@@ -188,20 +186,13 @@ namespace Dalrenix
 				data = new byte[nBlockSize + 1];
 				bytesProcessed = sMB.Read(data, 0, data.Length);
 				objZipFile.Write(data, 0, bytesProcessed);
-				try
+				// Ends once the bytes read reach the length seen at each check; a file that is
+				// still growing is read until it stops growing.
+				while (bytesProcessed < sMB.Length)
 				{
-					// Ends once the bytes read reach the length seen at each check; a file that is
-					// still growing is read until it stops growing.
-					while (bytesProcessed < sMB.Length)
-					{
-						bytesRead = sMB.Read(data, 0, data.Length);
-						objZipFile.Write(data, 0, bytesRead);
-						bytesProcessed = bytesProcessed + bytesRead;
-					}
-				}
-				catch (Exception err)
-				{
-					throw err;
+					bytesRead = sMB.Read(data, 0, data.Length);
+					objZipFile.Write(data, 0, bytesRead);
+					bytesProcessed = bytesProcessed + bytesRead;
 				}
 
 				objZipFile.Finish();
@@ -406,7 +397,6 @@ namespace Dalrenix
 			string fullZipToPath;
 			string fullFldrDst;
 			Stream zipStream;
-			FileStream outputStream;
 
 			try
 			{
@@ -451,8 +441,7 @@ namespace Dalrenix
 						Directory.CreateDirectory(directoryName);
 					}
 
-					outputStream = File.Create(fullZipToPath);
-					using (outputStream)
+					using (FileStream outputStream = File.Create(fullZipToPath))
 					{
 						StreamUtils.Copy(zipStream, outputStream, buffer);
 					}
