@@ -202,56 +202,48 @@ Public Class GE_TDF_Svc_Trnsp
     End Sub
     Private Sub FW_ArchRenom(ByVal source As Object, ByVal e As RenamedEventArgs)
     End Sub
+    ''' <summary>
+    ''' Borra archivos sin guardar respaldo
+    ''' </summary>
+    ''' <remarks></remarks>
     Private Sub Archs_Brr(ByVal NomArchs() As String)
-        ''' <summary>
-        ''' Borra archivos sin guardar respaldo
-        ''' </summary>
-        ''' <remarks></remarks>
         For I = 0 To NomArchs.Length - 1
-            ' A file already gone is ignored, so deleting the same list twice does not fail.
+            ' A file already gone is ignored, so deleting the same list twice does not fail. Any
+            ' other error stops the loop, and the remaining files are not deleted.
             Try
                 My.Computer.FileSystem.DeleteFile(NomArchs(I))
             Catch eFNF As IO.FileNotFoundException
-            Catch ex As Exception
-                ' Any other error stops the loop, and the remaining files are not deleted.
-                Throw ex
             End Try
         Next
     End Sub
     Private Sub Arch_Env(ByVal NomArch As String)
-        Dim NomArchSrv As String
         Dim SrvW As New WebClient
         ' The Srv setting is joined as text, so it must end in "/" for Handler.ashx to become
         ' the last path segment.
         Dim uploadWebAddress As New Uri(_SrvWeb + "Handler.ashx")
-        NomArchSrv = NomArch
 
-        Msg_Log(String.Format("Enviando {0} a {1}.", NomArchSrv, uploadWebAddress.AbsoluteUri), EventLogEntryType.Information)
+        Msg_Log(String.Format("Enviando {0} a {1}.", NomArch, uploadWebAddress.AbsoluteUri), EventLogEntryType.Information)
         AddHandler SrvW.UploadProgressChanged, AddressOf WebClt_UploadProgressChanged
         AddHandler SrvW.UploadFileCompleted, AddressOf WebClt_UploadFileCompleted
 
         ' Sends the Windows identity the service runs under.
         SrvW.UseDefaultCredentials = True
-        SrvW.UploadFileAsync(uploadWebAddress, "POST", NomArchSrv)
+        SrvW.UploadFileAsync(uploadWebAddress, "POST", NomArch)
     End Sub
+    ''' <summary>
+    ''' Mueve un archivo a la carpeta de respaldos
+    ''' </summary>
+    ''' <param name="Arch"></param>
+    ''' <remarks></remarks>
     Private Sub Arch_Mov(ByVal Arch As String, ByVal FldrDst As String)
-        ''' <summary>
-        ''' Mueve un archivo a la carpeta de respaldos
-        ''' </summary>
-        ''' <param name="Arch"></param>
-        ''' <remarks></remarks>
         Dim NomArch, ArchNvo As String
         NomArch = My.Computer.FileSystem.GetName(Arch)
         ArchNvo = My.Computer.FileSystem.CombinePath(FldrDst, NomArch)
         ' A missing source is skipped. MoveFile without overwrite throws if the destination
         ' name already exists.
         If File.Exists(Arch) Then
-            Try
-                'Movemos el archivo a la carpeta destino
-                My.Computer.FileSystem.MoveFile(Arch, ArchNvo)
-            Catch ex As Exception
-                Throw ex
-            End Try
+            'Movemos el archivo a la carpeta destino
+            My.Computer.FileSystem.MoveFile(Arch, ArchNvo)
         End If
     End Sub
 
@@ -268,7 +260,6 @@ Public Class GE_TDF_Svc_Trnsp
     End Sub
     Private Sub WebClt_UploadFileCompleted(ByVal sender As Object, _
          ByVal e As UploadFileCompletedEventArgs)
-        Dim Ierr As Exception = Nothing
         If e.Cancelled Then
             Msg_Log("Cancelado")
         End If
@@ -306,7 +297,6 @@ Public Class GE_TDF_Svc_Trnsp
     End Sub
 
     Private Sub Env_Pro()
-        Dim LstArch As New Collection
         Dim I As Integer = 0
         Dim FldrIn, FldrTmp As String
 
@@ -325,10 +315,7 @@ Public Class GE_TDF_Svc_Trnsp
             Msg_Log(Ierr.Message, EventLogEntryType.Error)
         End If
 
-        ''' <summary>
-        ''' Prepara un archivo temporal para mover al destino
-        ''' </summary>
-        ''' <remarks></remarks>
+        ' Prepara un archivo temporal para mover al destino
         _LArch = New List(Of String)
         Msg_Log(String.Format("Moviendo archivos a {0}", FldrTmp), EventLogEntryType.Information)
         ' Everything is moved out of Salida first, so files written during compression wait
@@ -368,10 +355,10 @@ Public Class GE_TDF_Svc_Trnsp
             Arch_Env(NomArchZipC) 'Esto es asincrono
         End If
     End Sub
+    ''' <summary>
+    ''' Recupera archivo de configuración
+    ''' </summary>
     Private Sub Cfg_Crg(ByVal ArchCfg As String)
-        ''' <summary>
-        ''' Recupera archivo de configuración
-        ''' </summary>
         Msg_Log("Recuperando configuración")
         ' Without the file, the values loaded earlier are kept.
         If Not File.Exists(ArchCfg) Then
@@ -394,16 +381,15 @@ Public Class GE_TDF_Svc_Trnsp
         _SrvWeb = xndCfg(0).Attributes("Srv").InnerText
     End Sub
     ''' <summary>
+    ''' Chequea si existe el directorio
+    ''' </summary>
+    ''' <param name="Fldr"></param>
+    ''' <returns></returns>
+    ''' <remarks>
     ''' Creates the folder when absent. On failure it returns "" and passes the exception back
     ''' through Ierr.
-    ''' </summary>
+    ''' </remarks>
     Private Function Fldr_Chk(ByVal Fldr As String, ByRef Ierr As System.Exception) As String
-        ''' <summary>
-        ''' Chequea si existe el directorio
-        ''' </summary>
-        ''' <param name="Fldr"></param>
-        ''' <returns></returns>
-        ''' <remarks></remarks>
         If Directory.Exists(Fldr) = True Then
             Return Fldr
         ElseIf Directory.Exists(Fldr) = False Then
