@@ -75,7 +75,7 @@ Public Class ServiceTests
                             ctx.Request.InputStream.CopyTo(ms)
                             body = ms.ToArray()
                         End Using
-                        Dim text = Encoding.GetEncoding(28591).GetString(body)
+                        Dim text = Encoding.GetEncoding("iso-8859-1").GetString(body)
                         Dim boundary = vbCrLf & "--" & ctx.Request.ContentType.Split({"boundary="}, StringSplitOptions.None)(1)
                         Dim nameAt = text.IndexOf("filename=""") + 10
                         Dim name = text.Substring(nameAt, text.IndexOf(""""c, nameAt) - nameAt)
